@@ -165,33 +165,35 @@ Public Class frmMain
 
                     Dim base64 As String = Utils.GetJsonValueFromKey(json, "image", "")
                     If Not String.IsNullOrEmpty(base64) Then
-                        Dim img = Utils.GetImageFromBase64(base64)
-                        If img IsNot Nothing Then
-                            Dim dlg As New SaveFileDialog()
-                            dlg.FileName = title
-                            dlg.Filter = "JPEG (*.jpg;*.jpeg)|*.jpg;*.jpeg|PNG (*.png)|*.png|BMP (*.bmp)|*.bmp|TIFF (*.tiff)|*.tiff"
-                            If dlg.ShowDialog() <> Windows.Forms.DialogResult.OK Then Exit Select
+                        Using img = Utils.GetImageFromBase64(base64)
+                            If img IsNot Nothing Then
+                                Using dlg As New SaveFileDialog()
+                                    dlg.FileName = title
+                                    dlg.Filter = "JPEG (*.jpg;*.jpeg)|*.jpg;*.jpeg|PNG (*.png)|*.png|BMP (*.bmp)|*.bmp|TIFF (*.tiff)|*.tiff"
+                                    If dlg.ShowDialog() <> Windows.Forms.DialogResult.OK Then Exit Select
 
-                            ' FilterIndex is 1-based and follows the order of the filter entries.
-                            ' The format comes from the chosen filter, not the typed extension.
-                            Select Case dlg.FilterIndex
-                                Case 1
-                                    img.Save(dlg.FileName, Imaging.ImageFormat.Jpeg)
-                                Case 2
-                                    img.Save(dlg.FileName, Imaging.ImageFormat.Png)
-                                Case 3
-                                    img.Save(dlg.FileName, Imaging.ImageFormat.Bmp)
-                                Case 4
-                                    img.Save(dlg.FileName, Imaging.ImageFormat.Tiff)
-                            End Select
+                                    ' FilterIndex is 1-based and follows the order of the filter entries.
+                                    ' The format comes from the chosen filter, not the typed extension.
+                                    Select Case dlg.FilterIndex
+                                        Case 1
+                                            img.Save(dlg.FileName, Imaging.ImageFormat.Jpeg)
+                                        Case 2
+                                            img.Save(dlg.FileName, Imaging.ImageFormat.Png)
+                                        Case 3
+                                            img.Save(dlg.FileName, Imaging.ImageFormat.Bmp)
+                                        Case 4
+                                            img.Save(dlg.FileName, Imaging.ImageFormat.Tiff)
+                                    End Select
 
-                            ' The file must exist before success is reported, so a save that wrote
-                            ' nothing gives no status.
-                            If Not File.Exists(dlg.FileName) Then Exit Select
-                            result = New With {.status = 1, .filename = dlg.FileName}
-                        Else
-                            result = New With {.status = 0, .[error] = "Invalid base64"}
-                        End If
+                                    ' The file must exist before success is reported, so a save that wrote
+                                    ' nothing gives no status.
+                                    If Not File.Exists(dlg.FileName) Then Exit Select
+                                    result = New With {.status = 1, .filename = dlg.FileName}
+                                End Using
+                            Else
+                                result = New With {.status = 0, .[error] = "Invalid base64"}
+                            End If
+                        End Using
                     Else
                         result = New With {.status = 0, .[error] = "Base64 is null"}
                     End If
