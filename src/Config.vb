@@ -44,7 +44,7 @@ Public Class Config
         End Function
     End Class
 
-    Public Shared Event OnLaunageChanged(langName As String)
+    Public Shared Event OnLanguageChanged(langName As String)
 
     Public Shared AppType As String = If(Settings.Value(Of String)("AppType"), "")
     Public Shared ReadOnly AppVersion As String = GetType(Config).Assembly.GetName().Version.ToString()
@@ -64,7 +64,7 @@ Public Class Config
             If value = AppLanguage Then Return
             Settings("AppLanguage") = value
             Save()
-            RaiseEvent OnLaunageChanged(value)
+            RaiseEvent OnLanguageChanged(value)
         End Set
     End Property
 

@@ -41,12 +41,12 @@ Public Class frmMain
             CommInfo.Init(GetCommWindowInfo, GetCommAppInfo(), GetCommUrlInfo)
             ' Rebuilding the app and URL info lets localized names and URLs follow the new
             ' language.
-            AddHandler Config.OnLaunageChanged, Sub(langName As String)
-                                                    Lang.CurrentLanguageName = langName
-                                                    CommInfo.AppInfo = GetCommAppInfo()
-                                                    CommInfo.UrlInfo = GetCommUrlInfo()
-                                                    Me.Text = CommInfo.AppInfo.LocalizedName
-                                                End Sub
+            AddHandler Config.OnLanguageChanged, Sub(langName As String)
+                                                     Lang.CurrentLanguageName = langName
+                                                     CommInfo.AppInfo = GetCommAppInfo()
+                                                     CommInfo.UrlInfo = GetCommUrlInfo()
+                                                     Me.Text = CommInfo.AppInfo.LocalizedName
+                                                 End Sub
 
             Text = CommInfo.AppInfo.LocalizedName
         Catch ex As Exception
